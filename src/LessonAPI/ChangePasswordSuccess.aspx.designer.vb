@@ -1,0 +1,5 @@
+Namespace LessonAPI
+Partial Public Class ChangePasswordSuccess
+
+End Class
+End Namespace

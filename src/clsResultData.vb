@@ -1,0 +1,4 @@
+Public Class clsResultData
+    Public Status As Object
+    Public Message As String
+End Class
