@@ -1,0 +1,1 @@
+<%@ Application Inherits="LessonAPI.Global_asax" %>
