@@ -122,7 +122,7 @@ Public Class NearHotline
 
                 Using cmd As New SqlCommand("[usp_near_hotline_delete]", conn)
                     cmd.CommandType = CommandType.StoredProcedure
-                    cmd.Parameters.AddWithValue("@CRITERIA", context.Request.QueryString("CCTV_CODE"))
+                    cmd.Parameters.AddWithValue("@CRITERIA", context.Request.QueryString("id"))
                     cmd.ExecuteNonQuery()
                 End Using
 

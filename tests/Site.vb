@@ -1,5 +1,6 @@
 Imports System.Net
 Imports System.Net.Http
+Imports System.Text.Json
 
 ' The site that the README's test command started; SITE_URL names it.
 Public Module Site
@@ -18,6 +19,15 @@ Public Module Site
             form.Add(New KeyValuePair(Of String, String)(fields(i), fields(i + 1)))
         Next
         Return Anonymous.PostAsync(Url & "/" & path, New FormUrlEncodedContent(form)).Result.Content.ReadAsStringAsync().Result
+    End Function
+
+    ' A handler's JSON answer, each row's values as text.
+    Public Function Rows(path As String) As List(Of Dictionary(Of String, String))
+        Dim result As New List(Of Dictionary(Of String, String))
+        For Each row In JsonSerializer.Deserialize(Of List(Of Dictionary(Of String, JsonElement)))(GetText(path))
+            result.Add(row.ToDictionary(Function(c) c.Key, Function(c) c.Value.ToString()))
+        Next
+        Return result
     End Function
 
     Public Function Q(value As String) As String
