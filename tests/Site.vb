@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.Json
+Imports System.Text.RegularExpressions
 
 ' The site that the README's test command started; SITE_URL names it.
 Public Module Site
@@ -35,3 +36,35 @@ Public Module Site
     End Function
 
 End Module
+
+' A visitor of the pages: keeps its cookies, follows no redirect, and posts forms back as a browser would.
+Public Class Browser
+
+    Private ReadOnly Client As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = New CookieContainer()})
+
+    Public Function Open(path As String) As HttpResponseMessage
+        Return Client.GetAsync(Url & "/" & path).Result
+    End Function
+
+    Public Function Html(path As String) As String
+        Return Open(path).Content.ReadAsStringAsync().Result
+    End Function
+
+    ' Posts the page's form back with its hidden fields, each named field (by the end of its name) and the named button.
+    Public Function PostBack(path As String, page As String, ParamArray fields As String()) As HttpResponseMessage
+        Dim form = Regex.Matches(page, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""").
+            ToDictionary(Function(m) m.Groups(1).Value, Function(m) WebUtility.HtmlDecode(m.Groups(2).Value))
+        Dim names = Regex.Matches(page, "name=""([^""]+)""").Select(Function(m) m.Groups(1).Value).ToList()
+        For i = 0 To fields.Length - 1 Step 2
+            Dim field = fields(i)
+            form(names.First(Function(n) n.EndsWith("$" & field))) = fields(i + 1)
+        Next
+        Return Client.PostAsync(Url & "/" & path, New FormUrlEncodedContent(form)).Result
+    End Function
+
+    ' Opens the page, then posts its form back.
+    Public Function Submit(path As String, ParamArray fields As String()) As HttpResponseMessage
+        Return PostBack(path, Html(path), fields)
+    End Function
+
+End Class

@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 
 
-Namespace LessonAPI
 Partial Public Class ChangePassword
 
     '''<summary>
@@ -14,4 +13,3 @@ Partial Public Class ChangePassword
     '''</remarks>
     Protected WithEvents ChangeUserPassword As Global.System.Web.UI.WebControls.ChangePassword
 End Class
-End Namespace

@@ -1,5 +1,3 @@
-Namespace LessonAPI
 Partial Public Class ChangePasswordSuccess
 
 End Class
-End Namespace

@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 
 
-Namespace LessonAPI
 Partial Public Class Site
 
     '''<summary>
@@ -41,4 +40,3 @@ Partial Public Class Site
     '''</remarks>
     Protected WithEvents MainContent As Global.System.Web.UI.WebControls.ContentPlaceHolder
 End Class
-End Namespace
