@@ -51,10 +51,13 @@ Public Class Accidents
                 End Using
 
                 If context.Request.QueryString("id") = "PENDING" And context.Request.QueryString("action") = "BY_STATUS" Then
-                    Using cmd As New SqlCommand("UPDATE ACCIDENTS SET [STATUS] = 'RECEIVED' WHERE [STATUS] = 'PENDING'", cn)
-                        cmd.CommandType = CommandType.Text
-                        cmd.ExecuteNonQuery()
-                    End Using
+                    For Each row As DataRow In dt.Rows
+                        Using cmd As New SqlCommand("UPDATE ACCIDENTS SET [STATUS] = 'RECEIVED' WHERE [STATUS] = 'PENDING' AND REFNO = @REFNO", cn)
+                            cmd.CommandType = CommandType.Text
+                            cmd.Parameters.AddWithValue("@REFNO", row("REFNO"))
+                            cmd.ExecuteNonQuery()
+                        End Using
+                    Next
                 End If
 
             End Using
@@ -88,7 +91,7 @@ Public Class Accidents
                     cmd.Parameters.AddWithValue("@REFNO", context.Request.QueryString("REFNO"))
                     cmd.Parameters.AddWithValue("@PRIORITY", context.Request.QueryString("PRIORITY"))
                     cmd.Parameters.AddWithValue("@TRANDATE", context.Request.QueryString("TRANDATE"))
-                    cmd.Parameters.AddWithValue("@BASE64", context.Request.QueryString("BASE64"))
+                    cmd.Parameters.AddWithValue("@BASE64", context.Request.QueryString("BASE64")?.Replace(" ", "+"))
                     cmd.Parameters.AddWithValue("@STATUS", context.Request.QueryString("STATUS"))
                     cmd.Parameters.AddWithValue("@POSTINGDATE", Date.Now)
                     cmd.ExecuteNonQuery()

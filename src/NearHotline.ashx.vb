@@ -119,8 +119,9 @@ Public Class NearHotline
             'delete first
             Using conn As New SqlConnection(MainDSN)
                 conn.Open()
+                Dim trans As SqlTransaction = conn.BeginTransaction()
 
-                Using cmd As New SqlCommand("[usp_near_hotline_delete]", conn)
+                Using cmd As New SqlCommand("[usp_near_hotline_delete]", conn, trans)
                     cmd.CommandType = CommandType.StoredProcedure
                     cmd.Parameters.AddWithValue("@CRITERIA", context.Request.QueryString("id"))
                     cmd.ExecuteNonQuery()
@@ -133,7 +134,7 @@ Public Class NearHotline
 
                 For Each item In grid
 
-                    Using cmd As New SqlCommand("[usp_near_hotline_create]", conn)
+                    Using cmd As New SqlCommand("[usp_near_hotline_create]", conn, trans)
                         cmd.CommandType = CommandType.StoredProcedure
 
                         cmd.Parameters.AddWithValue("@HOTLINE_CODE", item("HOTLINE_CODE"))
@@ -141,6 +142,7 @@ Public Class NearHotline
                         cmd.ExecuteNonQuery()
                     End Using
                 Next
+                trans.Commit()
             End Using
             context.Response.Write("saved")
         Catch ex As SqlException

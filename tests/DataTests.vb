@@ -56,11 +56,14 @@ Public Class DataTests
 
         Assert.Equal("saved", PostForm("NearHotline.ashx?action=SAVE&id=CAM1", "grid", Grid("N3")))
         Assert.Equal("N3", Assert.Single(Rows("NearHotline.ashx?action=BY_ID&id=CAM1"))("HOTLINE_CODE"))
+
+        Assert.StartsWith("error: Duplicate entry", PostForm("NearHotline.ashx?action=SAVE&id=CAM1", "grid", Grid("N1", "N1")))
+        Assert.Equal("N3", Assert.Single(Rows("NearHotline.ashx?action=BY_ID&id=CAM1"))("HOTLINE_CODE"))
     End Sub
 
     <Fact>
     Public Sub AccidentIsReportedReceivedAndAnswered()
-        Dim image = New String("Q"c, 3000)
+        Dim image = New String("Q"c, 3000) & "+/8="
         Assert.Equal("saved", GetText($"Accidents.ashx?action=SAVE&CCTV_CODE=CAM1&REFNO=R1&PRIORITY=HIGH&TRANDATE={Q("2026-12-01 10:30:00")}&BASE64={image}&STATUS=PENDING"))
 
         Dim pending = Assert.Single(Rows("Accidents.ashx?action=BY_STATUS&id=PENDING"))

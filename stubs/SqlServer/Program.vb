@@ -1,7 +1,8 @@
 ' SQL Server stand-in, for running and testing LessonAPI on a machine without SQL Server. Not SQL Server:
 ' it speaks just enough TDS 7.4 (MS-TDS) for what System.Data.SqlClient sends from the handlers (PRELOGIN
-' without encryption, LOGIN7, RPC calls of named procedures and of sp_executesql, SQL batches), and hands
-' every call to MariaDB through MySqlConnector, in a session with sql_mode MSSQL. It does no SQL itself.
+' without encryption, LOGIN7, RPC calls of named procedures and of sp_executesql, SQL batches, begin, commit
+' and rollback of a transaction), and hands every call to MariaDB through MySqlConnector, in a session with
+' sql_mode MSSQL. It does no SQL itself.
 '   SqlServer <port> <MySqlConnector connection string>
 Imports System.Data
 Imports System.IO
@@ -87,6 +88,20 @@ Module Program
             Case &H1 ' SQL batch
                 r.ReadBytes(r.ReadInt32() - 4)
                 Execute(w, New MySqlCommand(Encoding.Unicode.GetString(r.ReadBytes(message.Length - CInt(r.BaseStream.Position))), db), False)
+            Case &HE ' transaction manager request: 5 begin, 7 commit, 8 rollback; each answers with its ENVCHANGE
+                r.ReadBytes(r.ReadInt32() - 4)
+                Dim request = r.ReadUInt16()
+                Using cmd As New MySqlCommand(If(request = 5, "START TRANSACTION", If(request = 7, "COMMIT", "ROLLBACK")), db)
+                    cmd.ExecuteNonQuery()
+                End Using
+                Token(w, &HE3, Sub(b)
+                                   b.Write(CByte(If(request = 5, 8, If(request = 7, 10, 9))))
+                                   If request <> 5 Then b.Write(CByte(0)) ' no new value
+                                   b.Write(CByte(8))
+                                   b.Write(1L) ' the transaction's descriptor
+                                   If request = 5 Then b.Write(CByte(0)) ' no old value
+                               End Sub)
+                Done(w, &HFD, 0, 0)
             Case Else ' attention
                 Done(w, &HFD, &H20, 0)
         End Select
