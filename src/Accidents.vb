@@ -66,7 +66,6 @@ Public Class Accidents
     End Function
 
     Public Function SearchAll(ByVal context As HttpContext) As DataTable
-        Dim request As HttpRequest = context.Request
 
         Using cn As New SqlConnection(MainDSN())
             cn.Open()

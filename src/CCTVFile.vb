@@ -10,7 +10,6 @@ Public Class CCTVFile
     Dim output As New clsResultData()
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim rs As New DataTable
-        Dim writer As StreamWriter
 
         If context.Request.QueryString("action") = Nothing Then
             context.Response.Write("action is required")
@@ -76,7 +75,6 @@ Public Class CCTVFile
     End Function
 
     Function SearchAll(ByVal context As HttpContext) As DataTable
-        Dim request = context.Request
         Dim rs As New DataTable
 
         Using CON As New SqlConnection(MainDSN)
@@ -84,9 +82,7 @@ Public Class CCTVFile
             Using CMD As New SqlCommand("[usp_cctv_file]", CON)
                 CMD.CommandType = CommandType.StoredProcedure
                 CMD.Parameters.AddWithValue("@action", "ALL")
-                Dim dt As New DataTable
-                dt.Load(CMD.ExecuteReader())
-                rs = dt
+                rs.Load(CMD.ExecuteReader())
             End Using
         End Using
 

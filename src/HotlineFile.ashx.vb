@@ -96,7 +96,6 @@ Public Class HotlineFile
     End Function
 
     Function SearchAll(ByVal context As HttpContext) As DataTable
-        Dim request As HttpRequest = context.Request
 
         Using conn As New SqlConnection(MainDSN)
             conn.Open()

@@ -94,7 +94,6 @@ Public Class NearHotline
     End Function
 
     Function SearchAll(ByVal context As HttpContext) As DataTable
-        Dim request As HttpRequest = context.Request
 
         Using conn As New SqlConnection(MainDSN)
             conn.Open()
