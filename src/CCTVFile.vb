@@ -92,17 +92,17 @@ Public Class CCTVFile
 
     Sub SaveRecord(ByVal context As HttpContext)
         Try
-            Dim itms As String = context.Request.QueryString("models")
+            Dim ModelsString As String = context.Request.QueryString("models")
             Dim jss As New JavaScriptSerializer()
-            Dim dt As Object = jss.Deserialize(Of List(Of Object))(itms)
-            For Each itm In dt
+            Dim models = jss.Deserialize(Of List(Of Object))(ModelsString)
+            For Each model In models
                 Using CON As New SqlConnection(MainDSN)
                     CON.Open()
                     Using CMD As New SqlCommand("[usp_cctv_file_create]", CON)
                         CMD.CommandType = CommandType.StoredProcedure
-                        CMD.Parameters.AddWithValue("@CCTV_CODE", itm("CCTV_CODE"))
-                        CMD.Parameters.AddWithValue("@CCTV_DESCRIPTION", itm("CCTV_DESCRIPTION"))
-                        CMD.Parameters.AddWithValue("@REMARKS", itm("REMARKS"))
+                        CMD.Parameters.AddWithValue("@CCTV_CODE", model("CCTV_CODE"))
+                        CMD.Parameters.AddWithValue("@CCTV_DESCRIPTION", model("CCTV_DESCRIPTION"))
+                        CMD.Parameters.AddWithValue("@REMARKS", model("REMARKS"))
                         CMD.ExecuteNonQuery()
                     End Using
                 End Using
@@ -116,17 +116,17 @@ Public Class CCTVFile
 
     Sub UpdateRecord(ByVal context As HttpContext)
         Try
-            Dim itms As String = context.Request.QueryString("models")
+            Dim ModelsString As String = context.Request.QueryString("models")
             Dim jss As New JavaScriptSerializer()
-            Dim dt As Object = jss.Deserialize(Of List(Of Object))(itms)
-            For Each itm In dt
+            Dim models = jss.Deserialize(Of List(Of Object))(ModelsString)
+            For Each model In models
                 Using CON As New SqlConnection(MainDSN)
                     CON.Open()
                     Using CMD As New SqlCommand("[usp_cctv_file_update]", CON)
                         CMD.CommandType = CommandType.StoredProcedure
-                        CMD.Parameters.AddWithValue("@CCTV_CODE", itm("CCTV_CODE"))
-                        CMD.Parameters.AddWithValue("@CCTV_DESCRIPTION", itm("CCTV_DESCRIPTION"))
-                        CMD.Parameters.AddWithValue("@REMARKS", itm("REMARKS"))
+                        CMD.Parameters.AddWithValue("@CCTV_CODE", model("CCTV_CODE"))
+                        CMD.Parameters.AddWithValue("@CCTV_DESCRIPTION", model("CCTV_DESCRIPTION"))
+                        CMD.Parameters.AddWithValue("@REMARKS", model("REMARKS"))
                         CMD.ExecuteNonQuery()
                     End Using
                 End Using
@@ -141,15 +141,15 @@ Public Class CCTVFile
 
     Sub DeleteRecord(ByVal context As HttpContext)
         Try
-            Dim itms As String = context.Request.QueryString("models")
+            Dim ModelsString As String = context.Request.QueryString("models")
             Dim jss As New JavaScriptSerializer()
-            Dim dt As Object = jss.Deserialize(Of List(Of Object))(itms)
-            For Each itm In dt
+            Dim models = jss.Deserialize(Of List(Of Object))(ModelsString)
+            For Each model In models
                 Using CON As New SqlConnection(MainDSN)
                     CON.Open()
                     Using CMD As New SqlCommand("[usp_cctv_file_delete]", CON)
                         CMD.CommandType = CommandType.StoredProcedure
-                        CMD.Parameters.AddWithValue("@CRITERIA", itm("CCTV_CODE"))
+                        CMD.Parameters.AddWithValue("@CRITERIA", model("CCTV_CODE"))
                         CMD.ExecuteNonQuery()
                     End Using
                 End Using
